@@ -329,6 +329,7 @@ Partial Public Class FrmBatchTrl
             objParam.Add(MyDBTools.DBSQLTool.GetSqlParameter("@parLoadCsmBatchNo", strLoadMe, SqlDbType.VarChar))
         End If
 
+        If parOrderTxt & "" = "" Then parOrderTxt = ctl_OrderSql.Value
         If parOrderTxt & "" = "" Then
             parOrderTxt = " csmBatchNo Desc "
         End If

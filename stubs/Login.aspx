@@ -12,7 +12,8 @@
         MySessionTools.SessionManager.Login_UserName = TBUserName.Text
         MySessionTools.SessionManager.Default_Year = Val(TBYear.Text)
         MySessionTools.SessionManager.Default_Month = Val(TBMonth.Text)
-        FormsAuthentication.RedirectFromLoginPage(TBUserName.Text, False)
+        FormsAuthentication.SetAuthCookie(TBUserName.Text, False)
+        Response.Redirect(If(Request.QueryString("ReturnUrl"), "FrmBatchTrl.aspx"))
     End Sub
 </script>
 <!DOCTYPE html>
