@@ -209,6 +209,10 @@ Public Class FrmChooseTrlData
                                 objRow("csdNo") = 1
                             End If
                         End If
+                        If Val(objRow("csmOrderFlag") & "") = 0 Then
+                            objTargetDT.DefaultView.Sort = "csmOrderFlag Desc"
+                            objRow("csmOrderFlag") = If(objTargetDT.DefaultView.Count > 0, Val(objTargetDT.DefaultView(0)("csmOrderFlag") & "") + 1, 1)
+                        End If
 
                         objTargetDT.ImportRow(objRow)
                     End If
@@ -322,6 +326,7 @@ GoPoint:
 
         Next
 
+        objTargetDT.DefaultView.RowFilter = ""
         ' Rows deleted through the view stay in the table as Deleted until AcceptChanges removes
         ' them, so it runs before the table goes back to session.
         objTargetDT.AcceptChanges()

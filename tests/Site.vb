@@ -22,15 +22,15 @@ Public Class Browser
     ''' <summary>Posts the form back with its fields changed by "name=value" items; "-name" leaves a field out.</summary>
     Public Function Post(ParamArray aryChanges() As String) As String
         Dim objFields As New Dictionary(Of String, String)
-        For Each objTag As Match In Regex.Matches(Html, "<(input|select)\b([^>]*)>(.*?</select>)?", RegexOptions.Singleline)
-            Dim strName As String = Attr(objTag.Value, "name"), strType As String = Attr(objTag.Value, "type")
-            If strName Is Nothing OrElse objTag.Groups(2).Value.Contains("disabled") Then Continue For
-            If objTag.Groups(1).Value = "select" Then
+        For Each objTag As Match In Regex.Matches(Html, "<input\b[^>]*>|<select\b[^>]*>.*?</select>", RegexOptions.Singleline)
+            Dim strTag As String = Regex.Match(objTag.Value, "^<[^>]*>").Value
+            Dim strName As String = Attr(strTag, "name"), strType As String = Attr(strTag, "type")
+            If strName Is Nothing OrElse strTag.Contains("disabled") Then Continue For
+            If strTag.StartsWith("<select") Then
                 Dim objSelected As Match = Regex.Match(objTag.Value, "<option[^>]*selected[^>]*>")
-                objFields(strName) = If(objSelected.Success, Attr(objSelected.Value, "value"), Attr(Regex.Match(objTag.Value, "<option[^>]*>").Value, "value"))
-            ElseIf (strType <> "checkbox" AndAlso strType <> "radio" AndAlso strType <> "submit" AndAlso strType <> "button") _
-                    OrElse ((strType = "checkbox" OrElse strType = "radio") AndAlso objTag.Value.Contains("checked")) Then
-                objFields(strName) = If(Attr(objTag.Value, "value"), If(strType = "checkbox" OrElse strType = "radio", "on", ""))
+                objFields(strName) = Attr(If(objSelected.Success, objSelected, Regex.Match(objTag.Value, "<option[^>]*>")).Value, "value")
+            ElseIf If(strType = "checkbox" OrElse strType = "radio", strTag.Contains("checked"), strType <> "submit" AndAlso strType <> "button") Then
+                objFields(strName) = If(Attr(strTag, "value"), If(strType = "checkbox", "on", ""))
             End If
         Next
         For Each strChange As String In aryChanges
@@ -47,7 +47,7 @@ Public Class Browser
 
     Private Function Load(ByVal objResponse As HttpResponseMessage) As String
         Url = objResponse.RequestMessage.RequestUri
-        Html = objResponse.Content.ReadAsStringAsync().Result
+        Html = objResponse.Content.ReadAsStringAsync().Result : IO.File.WriteAllText("/tmp/page" & Now.Ticks & ".html", Html)
         Assert.True(objResponse.IsSuccessStatusCode, Html)
         Return Html
     End Function

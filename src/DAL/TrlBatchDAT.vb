@@ -57,7 +57,7 @@ Namespace Global.DB.TrlBatch.DAT
 
         Public Class CashDtl2
             ''' <summary>Without JoinOulName the batch's cashDtl2 rows. With it the travel records of the year in batch parCsmNo
-            ''' (-1 = none), and, when a search condition is given, also those in no batch yet.</summary>
+            ''' (-1 = none), and, when a search condition is given (even an empty one), also those in no batch yet.</summary>
             Public Shared Function GetSelectDT(ByVal parAcmYear As Integer, ByVal parCsmNo As Integer,
                     Optional ByVal parSelectTxt As String = Nothing, Optional ByVal parSearchCondition As String = Nothing,
                     Optional ByVal parOrderTxt As String = Nothing, Optional ByVal parGetDataFlag As EnumFun.enuGetDataFlag = EnumFun.enuGetDataFlag.None,
@@ -74,7 +74,7 @@ Namespace Global.DB.TrlBatch.DAT
                         & " LEFT JOIN plans PL ON PL.codCodeVer=PV.acmYear AND PL.plnPlanCode=PV.acvPlanCode" _
                         & " LEFT JOIN outlays OU ON OU.codCodeVer=PV.acmYear AND OU.plnPlanCode=PV.acvPlanCode AND OU.oulOutlayCode=PV.acvOutlayCode" _
                         & " LEFT JOIN cashDtl2 CD2 ON CD2.csmYear=PV.acmYear AND CD2.csmSourKeys=" & ActKeys & ") T" _
-                        & " WHERE acmYear=@parCsmYear AND " & If(parSearchCondition & "" = "", "csmNo=@parCsmNo", "(csmNo=@parCsmNo OR csmNo IS NULL)") _
+                        & " WHERE acmYear=@parCsmYear AND " & If(parSearchCondition Is Nothing, "csmNo=@parCsmNo", "(csmNo=@parCsmNo OR csmNo IS NULL)") _
                         & parSearchCondition & " ORDER BY " & If(parOrderTxt, "csdNo, actKeys")
                 Else
                     strSql = If(parSelectTxt, "SELECT *") & " FROM cashDtl2 WHERE csmYear=@parCsmYear AND csmNo=@parCsmNo" _
