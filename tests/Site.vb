@@ -47,7 +47,7 @@ Public Class Browser
 
     Private Function Load(ByVal objResponse As HttpResponseMessage) As String
         Url = objResponse.RequestMessage.RequestUri
-        Html = objResponse.Content.ReadAsStringAsync().Result : IO.File.WriteAllText("/tmp/page" & Now.Ticks & ".html", Html)
+        Html = objResponse.Content.ReadAsStringAsync().Result
         Assert.True(objResponse.IsSuccessStatusCode, Html)
         Return Html
     End Function
@@ -105,13 +105,13 @@ Public Module Db
         Rows(strSql)
     End Sub
 
-    ''' <summary>A saved batch (number {Year}000{no}) of month 3 holding the given travel records, its payments tagged.</summary>
+    ''' <summary>A saved batch (number {Year}{no:0000}) of month 3 holding the given travel records, its payments tagged.</summary>
     Public Sub MakeBatch(ByVal intNo As Integer, ByVal strMemo As String, ByVal strPassFlag As String, ParamArray aryRecords() As Integer)
         Dim strSql As String = $"INSERT INTO cashMain2 (csmYear, csmNo, csmBatchNo, csmSDate, csmEDate, csmMemo, csmCnt, csmMoney, csmPassFlag)
-            VALUES ({Year}, {intNo}, '{Year}000{intNo}', '2101-03-05', '2101-03-20', '{strMemo}', {aryRecords.Length}, {aryRecords.Sum() * 100}, '{strPassFlag}');"
+            VALUES ({Year}, {intNo}, '{Year}{intNo:0000}', '2101-03-05', '2101-03-20', '{strMemo}', {aryRecords.Length}, {aryRecords.Sum() * 100}, '{strPassFlag}');"
         For i As Integer = 0 To aryRecords.Length - 1
             strSql &= $"INSERT INTO cashDtl2 (csmYear, csmNo, csdNo, csmSourKeys, csmOrderFlag, csdMoney) VALUES ({Year}, {intNo}, {i + 1}, '{Key(aryRecords(i))}', {i + 1}, {aryRecords(i) * 100});
-                UPDATE actPay SET acpGroupNo='{Year}000{intNo}' WHERE acmYear={Year} AND acmNo={aryRecords(i)};"
+                UPDATE actPay SET acpGroupNo='{Year}{intNo:0000}' WHERE acmYear={Year} AND acmNo={aryRecords(i)};"
         Next
         Rows(strSql)
     End Sub

@@ -118,7 +118,7 @@ Namespace Global.DB.TrlBatch.DAT
                 Optional ByVal parSqlCn As SqlConnection = Nothing, Optional ByVal parSqlCm As SqlCommand = Nothing, Optional ByVal parSqlTrans As SqlTransaction = Nothing)
             Dim objParam As New DBBaseTool.ParameterCollection
             objParam.Add(DBSQLTool.GetSqlParameter("@parPassFlag", parPassFlag, SqlDbType.Char))
-            objParam.Add(DBSQLTool.GetSqlParameter("@parPassDate", If(parPassDate = "", Nothing, CDate(parPassDate)), SqlDbType.DateTime))
+            objParam.Add(DBSQLTool.GetSqlParameter("@parPassDate", If(parPassDate = "", Nothing, CObj(CDate(parPassDate))), SqlDbType.DateTime))
             objParam.Add(DBSQLTool.GetSqlParameter("@parPassUser", parPassUser, SqlDbType.VarChar))
             objParam.Add(DBSQLTool.GetSqlParameter("@parPassDTime", parPassDTime, SqlDbType.VarChar))
             objParam.Add(DBSQLTool.GetSqlParameter("@parPassMemo", parPassMemo, SqlDbType.VarChar))
