@@ -565,6 +565,7 @@ Partial Public Class FrmBatchTrl
             '更新付款通知單核備日期與旗號
             AccPassProcess(dt)
             DB.TrlBatch.DAT.BatchFun.UpdteCashMain2DataCntAndMoney(intDefYear, objUCCashMain2.csmNo)
+            ctl_DtlPassFlag.Value = "0"
             BtnSaveStatus()
             DisableGrid1LinkBtn()
         Else

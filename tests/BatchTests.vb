@@ -170,6 +170,10 @@ Public Class BatchTests
         objBrowser.Post(strTick & "=on", "BtnSave=x")
         Assert.Equal({"", "1"}, Details(3).Select(Function(r) r.Split("|"c)(4)))
         Assert.Equal("1900003|2|600.00|gamma|1", Batch(3))
+        ' Saving after a detail pass leaves that mode: the next batch added is saved.
+        objBrowser.Post("BtnAdd=x")
+        objBrowser.Post("BtnSave=x")
+        Assert.NotNull(Batch(4))
     End Sub
 
     <Fact>
