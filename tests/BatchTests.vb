@@ -74,13 +74,16 @@ Public Class BatchTests
         objBrowser.Post(Link("選"))
         Assert.Equal("1900002", Label("UCCashMain21_LBCsmBatchNo"))
         Assert.Contains("T3-13-3", objBrowser.Html)
+        Assert.NotNull(Field("CBAccPassFlag", "checked"))
     End Sub
 
     <Fact>
     Public Sub Find_moves_the_list_and_its_filters_to_the_batch()
+        Db.Rows("UPDATE cashMain2 SET csmSDate='2101-07-01' WHERE csmYear=190 AND csmNo=2")
         objBrowser.Get("FrmBatchTrl.aspx")
         objBrowser.Post("__EVENTTARGET=TBSearchSql", "TBSearchSql=1900002")
         Assert.Equal("1900002*", List())
+        Assert.Contains("<option selected=""selected"" value=""7"">", objBrowser.Html)
         Assert.Contains("<option selected=""selected"" value=""1"">已核撥", objBrowser.Html)
         objBrowser.Post("__EVENTTARGET=TBSearchSql", "TBSearchSql=1909999")
         Assert.Equal("找不到該筆資料。", objBrowser.Alerts())
