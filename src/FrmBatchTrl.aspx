@@ -18,10 +18,9 @@
         function DisableAfterSubmit() {
             setTimeout(function () { document.getElementById('BtnSave').disabled = true; }, 0);
         }
-        // 查詢: a batch-memo keyword becomes the WHERE condition that the list appends.
+        // 查詢: the batch-memo keyword that the list looks for in csmMemo.
         function fnAskWhereSql() {
-            var k = prompt('批號說明包含：', '');
-            document.getElementById('ctl_WhereSql').value = k ? " And csmMemo Like '%" + k.replace(/'/g, "''") + "%'" : '';
+            document.getElementById('ctl_WhereSql').value = prompt('批號說明包含：', '') || '';
         }
     </script>
 </head>

@@ -75,6 +75,7 @@ Partial Public Class FrmBatchTrl
                 '新增
                 If Val(intAddCsmNo & "") > 0 Then
                     MoveToCurrentData(intAddCsmNo)
+                    DataGrid1.DataBind()
                     intAddCsmNo = 0
                 Else
                     GetGridPKVal(intCsmYear, intCsmNo)
@@ -322,14 +323,19 @@ Partial Public Class FrmBatchTrl
             strWhereTxt += " AND Month(csmSDate) =@parMonth"
             objParam.Add(MyDBTools.DBSQLTool.GetSqlParameter("@parMonth", InformationSecurityDefense.Defense_XSS.XSSHtmlEncodeV1(DDLSortMonth.SelectedValue), SqlDbType.SmallInt))
         End If
-        parWhereTxt += InformationSecurityDefense.Defense_XSS.XSSHtmlEncodeV1(ctl_WhereSql.Value)
+        If ctl_WhereSql.Value <> "" Then
+            parWhereTxt += " And csmMemo Like @parWhereSql "
+            objParam.Add(MyDBTools.DBSQLTool.GetSqlParameter("@parWhereSql", "%" & InformationSecurityDefense.Defense_XSS.XSSHtmlEncodeV1(ctl_WhereSql.Value) & "%", SqlDbType.NVarChar))
+        End If
         parWhereTxt += strWhereTxt
         If strLoadMe <> "" Then
             parWhereTxt += " Or csmBatchNo =@parLoadCsmBatchNo " & vbCrLf
             objParam.Add(MyDBTools.DBSQLTool.GetSqlParameter("@parLoadCsmBatchNo", strLoadMe, SqlDbType.VarChar))
         End If
 
-        If parOrderTxt & "" = "" Then parOrderTxt = ctl_OrderSql.Value
+        For Each objCol As DataGridColumn In DataGrid1.Columns '只接受欄位的排序
+            If parOrderTxt & "" = "" AndAlso objCol.SortExpression <> "" AndAlso (ctl_OrderSql.Value = objCol.SortExpression & " ASC" OrElse ctl_OrderSql.Value = objCol.SortExpression & " DESC") Then parOrderTxt = ctl_OrderSql.Value
+        Next
         If parOrderTxt & "" = "" Then
             parOrderTxt = " csmBatchNo Desc "
         End If

@@ -133,7 +133,7 @@ Public Class FrmUpdateAcpMemo
 
         Dim objP As New MyDBTools.DBBaseTool.ParameterCollection
         objP.Add(MyDBTools.DBSQLTool.GetSqlParameter("@parCsmYear", intDefCsmYear, SqlDbType.SmallInt))
-        objP.Add(MyDBTools.DBSQLTool.GetSqlParameter("@parCsmNo", intDefCsmNo, SqlDbType.SmallInt))
+        objP.Add(MyDBTools.DBSQLTool.GetSqlParameter("@parCsmNo", intDefCsmNo, SqlDbType.Int))
         objP.Add(MyDBTools.DBSQLTool.GetSqlParameter("@parAcpBatchMemo", TBBatchAcpMemo.Text, SqlDbType.NVarChar))
 
         Try

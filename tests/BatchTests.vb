@@ -93,7 +93,7 @@ Public Class BatchTests
     Public Sub Query_lists_batches_of_every_month_and_pass_state_by_memo()
         Db.Rows("UPDATE cashMain2 SET csmSDate='2101-07-01' WHERE csmYear=190 AND csmNo=2")
         objBrowser.Get("FrmBatchTrl.aspx")
-        objBrowser.Post("ctl_WhereSql= And csmMemo Like '%bet%'", "BtnSearch=x")
+        objBrowser.Post("ctl_WhereSql=bet", "BtnSearch=x")
         Assert.Equal("1900002*", List())
     End Sub
 
@@ -123,6 +123,16 @@ Public Class BatchTests
         objBrowser.Post("DDLSortMonth=4", "__EVENTTARGET=DDLSortMonth")
         objBrowser.Post("BtnEdit=x")
         Assert.Equal("請點選一筆資料。", objBrowser.Alerts())
+        ' A batch saved from the second page of a sorted list comes up selected on its own page.
+        For n As Integer = 3 To 12
+            Db.MakeBatch(n, "m" & n, "0")
+        Next
+        objBrowser.Get("FrmBatchTrl.aspx")
+        objBrowser.Post(Link("說明"))
+        objBrowser.Post(Link("2"))
+        objBrowser.Post("BtnEdit=x")
+        objBrowser.Post("BtnSave=x")
+        Assert.StartsWith("1900012 1900011 1900010 1900009*", List())
     End Sub
 
     <Fact>
