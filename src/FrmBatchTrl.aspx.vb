@@ -73,7 +73,7 @@ Partial Public Class FrmBatchTrl
                AndAlso PageAction <> EnumFun.PageAction.Edit Then '不置中
             If DataGrid1.Items.Count > 0 Then
                 '新增
-                If Val(intAddCsmNo & "") > 0 Then
+                If intAddCsmNo > 0 Then
                     MoveToCurrentData(intAddCsmNo)
                     DataGrid1.DataBind()
                     intAddCsmNo = 0

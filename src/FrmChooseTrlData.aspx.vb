@@ -45,7 +45,7 @@ Public Class FrmChooseTrlData
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         ' An absent csmYear or csmNo becomes 0; the grid loads pass a csmNo of 0 as -1.
-        intDefAcmYear = CType(SessionManager.Default_Year, Integer)
+        intDefAcmYear = SessionManager.Default_Year
         intCsmYear = CType(Request.QueryString("csmYear"), Integer)
         intCsmNo = CType(Request.QueryString("csmNo"), Integer)
 
@@ -480,18 +480,18 @@ GoPoint:
     Private Sub GetDataRow(ByRef parDataGridItem As DataGridItem, ByRef parRow As DataRow)
         parRow("csmYear") = intCsmYear
         parRow("csmNo") = intCsmNo
-        parRow("csdNo") = MyExtensionsTools.ExtenNum.ToMyInteger(MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "ctl_CsdNo").ToString())
+        parRow("csdNo") = MyExtensionsTools.ExtenNum.ToMyInteger(MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "ctl_CsdNo"))
         parRow("csmSourKeys") = MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "ctl_CsmSourKeys")
         parRow("actKeys") = MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "ctl_ActKeys")
         If parRow("csmSourKeys") & "" = "" Then parRow("csmSourKeys") = parRow("actKeys")
         parRow("acmWordNum") = MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "ctl_AcmWordNum")
         parRow("acmNo1") = MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "ctl_acmNo1")
         parRow("acpPayNo") = MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "ctl_acpPayNo")
-        parRow("csmOrderFlag") = MyExtensionsTools.ExtenNum.ToMyInteger(MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "ctl_csmOrderFlag").ToString())
+        parRow("csmOrderFlag") = MyExtensionsTools.ExtenNum.ToMyInteger(MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "ctl_csmOrderFlag"))
         parRow("AcpTrlEmpName") = MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "LBdgAcpTrlEmpName")
         parRow("PlanName") = MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "LBdgPlanName")
         parRow("OulName") = MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "LBdgOulName")
-        parRow("acvMoney") = MyExtensionsTools.ExtenNum.ToMyNumberNonFormat(MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "LBdgAcvMoney").ToString())
+        parRow("acvMoney") = MyExtensionsTools.ExtenNum.ToMyNumberNonFormat(MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "LBdgAcvMoney"))
         parRow("acvMemo") = MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "LBdgAcvMemo")
     End Sub
 
@@ -503,7 +503,7 @@ GoPoint:
     Private Sub GetDataRow(ByRef parDataGridItem As DataGridItem, ByRef parRow As DataRow, ByRef objTargetDT As DataTable)
         parRow("csmYear") = intCsmYear
         parRow("csmNo") = intCsmNo
-        parRow("csdNo") = MyExtensionsTools.ExtenNum.ToMyInteger(MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "ctl_CsdNo").ToString())
+        parRow("csdNo") = MyExtensionsTools.ExtenNum.ToMyInteger(MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "ctl_CsdNo"))
         ' Numbering reads objTargetDT before the caller adds the new row, so each added row sees
         ' the ones before it; with a highest csdNo of 4, three rows showing 0 become 5, 6 and 7.
         If parRow("csdNo") = 0 Then
@@ -520,7 +520,7 @@ GoPoint:
         parRow("acmWordNum") = MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "ctl_AcmWordNum")
         parRow("acmNo1") = MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "ctl_acmNo1")
         parRow("acpPayNo") = MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "ctl_acpPayNo")
-        parRow("csmOrderFlag") = MyExtensionsTools.ExtenNum.ToMyInteger(MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "ctl_csmOrderFlag").ToString())
+        parRow("csmOrderFlag") = MyExtensionsTools.ExtenNum.ToMyInteger(MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "ctl_csmOrderFlag"))
         ' csmOrderFlag is numbered on its own from its own highest value, so it need not match
         ' csdNo.
         If parRow("csmOrderFlag") = 0 Then
@@ -537,7 +537,7 @@ GoPoint:
         parRow("acdTrlEDate") = MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "LBdgAcdTrlEDate")
         parRow("PlanName") = MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "LBdgPlanName")
         parRow("OulName") = MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "LBdgOulName")
-        parRow("acvMoney") = MyExtensionsTools.ExtenNum.ToMyNumberNonFormat(MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "LBdgAcvMoney").ToString())
+        parRow("acvMoney") = MyExtensionsTools.ExtenNum.ToMyNumberNonFormat(MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "LBdgAcvMoney"))
         parRow("acvMemo") = MyWebTools.ObjCtrlTool.GetCtrlVal(parDataGridItem, "LBdgAcvMemo")
 
     End Sub

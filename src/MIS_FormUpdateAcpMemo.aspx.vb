@@ -17,7 +17,7 @@ Public Class FrmUpdateAcpMemo
         strDefCsmBatchNo = Defense_XSS.XSSHtmlEncode(Request.QueryString("csmBatchNo"), 0) & ""
 
         If intDefCsmYear = 0 Then
-            intDefCsmYear = CInt(MySessionTools.SessionManager.Default_Year)
+            intDefCsmYear = MySessionTools.SessionManager.Default_Year
         End If
 
         ' Loading only on the first request keeps the user's edited text on postback, so the save
@@ -25,8 +25,7 @@ Public Class FrmUpdateAcpMemo
         If IsPostBack = False Then
             '載入頁面資料值
             lbCsmBatchNo.Text = strDefCsmBatchNo
-            Dim strAcpBatchMemo As String = LoadAcpBatchMemo()
-            TBBatchAcpMemo.Text = strAcpBatchMemo
+            TBBatchAcpMemo.Text = LoadAcpBatchMemo()
         End If
     End Sub
     '載入預設整批暫付款用途說明
