@@ -163,10 +163,10 @@ Public Class FrmChooseTrlData
             GoTo GoPoint
         Else
             Try
-                Dim objPRam As New DBBaseTool.ParameterCollection
-                objPRam.Add(DBSQLTool.GetSqlParameter("@parAcmWordNum", Trim(aryBarCode(0)), SqlDbType.VarChar))
-                objPRam.Add(DBSQLTool.GetSqlParameter("@parAcmNo1", Trim(aryBarCode(1)), SqlDbType.SmallInt))
-                objPRam.Add(DBSQLTool.GetSqlParameter("@parAcpPayNo", Trim(aryBarCode(2)), SqlDbType.SmallInt))
+                Dim objParam As New DBBaseTool.ParameterCollection
+                objParam.Add(DBSQLTool.GetSqlParameter("@parAcmWordNum", Trim(aryBarCode(0)), SqlDbType.VarChar))
+                objParam.Add(DBSQLTool.GetSqlParameter("@parAcmNo1", Trim(aryBarCode(1)), SqlDbType.SmallInt))
+                objParam.Add(DBSQLTool.GetSqlParameter("@parAcpPayNo", Trim(aryBarCode(2)), SqlDbType.SmallInt))
                 ' Scans search the default accounting year and the csmNo as given, unlike the grid
                 ' loads, which use csmYear.
                 objCashDT = DB.TrlBatch.DAT.DAL.CashDtl2.GetSelectDT( _
@@ -174,7 +174,7 @@ Public Class FrmChooseTrlData
                   parCsmNo:=intCsmNo, _
                   parSearchCondition:=strSearchCondition, _
                   parGetDataFlag:=DB.TrlBatch.DAT.EnumFun.enuGetDataFlag.JoinOulName, _
-                  parDBParameterCollection:=objPRam)
+                  parDBParameterCollection:=objParam)
 
 
                 If objCashDT.Rows.Count = 0 Then
@@ -545,24 +545,24 @@ GoPoint:
     Protected Sub BtnFilter_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles BtnFilter.Click
         Dim objCashDT As DataTable
         Dim strSearchCondition As String = ""
-        Dim objPRam As New DBBaseTool.ParameterCollection
+        Dim objParam As New DBBaseTool.ParameterCollection
 
         ' "<> Nothing" on a string is true only for a non-empty value; each filled field adds one
         ' AND clause and its parameter, and user text never goes into the SQL text.
         If DDLWorkDep.SelectedValue <> Nothing Then
             strSearchCondition &= " And acmWorkUnitNo=@parWorkDepCode " & vbCrLf
-            objPRam.Add(DBSQLTool.GetSqlParameter("@parWorkDepCode", DDLWorkDep.SelectedValue, SqlDbType.VarChar))
+            objParam.Add(DBSQLTool.GetSqlParameter("@parWorkDepCode", DDLWorkDep.SelectedValue, SqlDbType.VarChar))
         End If
 
         ' Text of only spaces counts as empty.
         If TBAcmWorkUserNo.Text.Trim <> Nothing Then
             strSearchCondition &= " And acmWorkUserNo=@paraAmWorkUserNo " & vbCrLf
-            objPRam.Add(DBSQLTool.GetSqlParameter("@paraAmWorkUserNo", TBAcmWorkUserNo.Text, SqlDbType.VarChar))
+            objParam.Add(DBSQLTool.GetSqlParameter("@paraAmWorkUserNo", TBAcmWorkUserNo.Text, SqlDbType.VarChar))
         End If
 
         If DDLBgtDep.SelectedValue <> Nothing Then
             strSearchCondition &= " And acvBgtDepCode=@parBgtDepCode " & vbCrLf
-            objPRam.Add(DBSQLTool.GetSqlParameter("@parBgtDepCode", DDLBgtDep.SelectedValue, SqlDbType.VarChar))
+            objParam.Add(DBSQLTool.GetSqlParameter("@parBgtDepCode", DDLBgtDep.SelectedValue, SqlDbType.VarChar))
         End If
 
         Dim strPlanCode As String
@@ -578,7 +578,7 @@ GoPoint:
             End If
 
             strSearchCondition &= " And acvPlanCode Like @parAcvPlanCode " & vbCrLf
-            objPRam.Add(DBSQLTool.GetSqlParameter("@parAcvPlanCode", strCode & "%", SqlDbType.VarChar))
+            objParam.Add(DBSQLTool.GetSqlParameter("@parAcvPlanCode", strCode & "%", SqlDbType.VarChar))
         End If
 
         If DDLOul.SelectedValue <> Nothing Then
@@ -591,12 +591,12 @@ GoPoint:
 
 
             strSearchCondition &= " And acvOutlayCode Like @parAcvOutlayCode " & vbCrLf
-            objPRam.Add(DBSQLTool.GetSqlParameter("@parAcvOutlayCode", strOULCode & "%", SqlDbType.VarChar))
+            objParam.Add(DBSQLTool.GetSqlParameter("@parAcvOutlayCode", strOULCode & "%", SqlDbType.VarChar))
         End If
 
         If TBacmWordNum.Text <> Nothing Then
             strSearchCondition &= " And acmWordNum=@parAcmWordNum " & vbCrLf
-            objPRam.Add(DBSQLTool.GetSqlParameter("@parAcmWordNum", TBacmWordNum.Text, SqlDbType.VarChar))
+            objParam.Add(DBSQLTool.GetSqlParameter("@parAcmWordNum", TBacmWordNum.Text, SqlDbType.VarChar))
         End If
 
         Try
@@ -606,7 +606,7 @@ GoPoint:
             parCsmNo:=intCsmNo, _
             parSearchCondition:=strSearchCondition, _
             parGetDataFlag:=DB.TrlBatch.DAT.EnumFun.enuGetDataFlag.JoinOulName, _
-            parDBParameterCollection:=objPRam)
+            parDBParameterCollection:=objParam)
 
             Dim objTargetDT As DataTable
             objTargetDT = CType(Session(Me.TBSessionID.Value), DataTable)
