@@ -1,4 +1,4 @@
-''' <summary>FrmBatchTrl: the travel batches of the year (jobs 1-11, 16). Batch 1 (memo alpha, not passed) holds record 1,
+''' <summary>FrmBatchTrl: the travel batches of the year. Batch 1 (memo alpha, not passed) holds record 1,
 ''' batch 2 (memo beta, passed) holds record 3; records 2 and 4 are in no batch.</summary>
 Public Class BatchTests
     Private ReadOnly objBrowser As Browser

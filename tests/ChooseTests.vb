@@ -1,4 +1,4 @@
-''' <summary>FrmChooseTrlData: choosing the travel records of batch 1 (jobs 12-15). Record 1 is in batch 1, record 3 in
+''' <summary>FrmChooseTrlData: choosing the travel records of batch 1. Record 1 is in batch 1, record 3 in
 ''' batch 2, records 2 and 4 in no batch.</summary>
 Public Class ChooseTests
     Private ReadOnly objBrowser As Browser

@@ -1,4 +1,4 @@
-''' <summary>MIS_FormUpdateAcpMemo: a batch's payment memo (jobs 17, 18).</summary>
+''' <summary>MIS_FormUpdateAcpMemo: a batch's payment memo.</summary>
 Public Class MemoTests
     Private Const PagePath As String = "MIS_FormUpdateAcpMemo.aspx?csmYear=190&csmNo=1&csmBatchNo=1900001"
 
